@@ -1,0 +1,152 @@
+Imports Microsoft.Web
+Imports System.ComponentModel
+Imports System.Configuration.Install
+Imports System.IO
+Imports System.Runtime.InteropServices
+Imports Microsoft.Web.Administration
+
+''' <summary>
+''' RunInstaller(True) lets installutil and setup projects find this class. It creates the pools
+''' before install and registers the MIME type and service on commit.
+''' </summary>
+<RunInstaller(True)> Public Class Installer1
+
+    Inherits System.Configuration.Install.Installer
+
+    'Required by the Component Designer
+    Private components As System.ComponentModel.IContainer
+
+    Public Sub New()
+        MyBase.New()
+
+    End Sub
+
+    'Installer overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        components = New System.ComponentModel.Container()
+    End Sub
+
+    <Security.Permissions.SecurityPermission(Security.Permissions.SecurityAction.Demand)> _
+    Public Overrides Sub Commit(ByVal savedState As System.Collections.IDictionary)
+        ' The base commit runs before the IIS and service steps.
+        MyBase.Commit(savedState)
+
+
+        Dim iisManager As New ServerManager
+        Dim config As Microsoft.Web.Administration.Configuration
+        Dim collection As ConfigurationElementCollection
+        Dim mimeMap As ConfigurationElement
+        config = iisManager.GetWebConfiguration("Default Web Site")
+
+        Dim sec As ConfigurationSection = config.GetSection("system.webServer/staticContent")
+        collection = sec.GetCollection()
+        Try
+            mimeMap = collection.CreateElement("mimeMap")
+            mimeMap("fileExtension") = ".xip"
+            mimeMap("mimeType") = "application/x-zip-compressed"
+
+            ' Adding an extension that is already mapped throws, for example on a re-run. The
+            ' exception is caught, so the service install below still runs.
+            collection.Add(mimeMap)
+
+            iisManager.CommitChanges()
+        Catch ex As Exception
+
+        End Try
+
+        installWebRouterService()
+
+    End Sub
+
+    Protected Overrides Sub OnBeforeInstall(ByVal savedState As IDictionary)
+        MyBase.OnBeforeInstall(savedState)
+
+        'system.serviceModel - Dette er en .NET service og kræver en specifik fil til opstart via service-bat scriptet
+
+
+        Try
+            'Opretter Pool ISWebRouter
+            Dim iisManager As New ServerManager
+            Dim appPoolSTGWCF As ApplicationPool
+
+            ' Adding an existing pool name throws. Each pool has its own Try, so one failure does
+            ' not stop the other.
+            appPoolSTGWCF = iisManager.ApplicationPools.Add("ISWebRouter")
+
+            appPoolSTGWCF.Enable32BitAppOnWin64 = False
+            appPoolSTGWCF.Failure.RapidFailProtection = False
+            appPoolSTGWCF.ProcessModel.IdentityType = ProcessModelIdentityType.LocalSystem
+
+            iisManager.CommitChanges()
+
+        Catch ex As Exception
+
+        End Try
+
+
+        Try
+            'Opretter Pool garvoVo
+            Dim iisManager As New ServerManager
+            Dim appPoolSTGWCF As ApplicationPool
+
+            appPoolSTGWCF = iisManager.ApplicationPools.Add("garvoVo")
+
+            ' This pool runs 32-bit worker processes, while ISWebRouter runs 64-bit.
+            appPoolSTGWCF.Enable32BitAppOnWin64 = True
+            appPoolSTGWCF.Failure.RapidFailProtection = False
+            appPoolSTGWCF.ProcessModel.IdentityType = ProcessModelIdentityType.LocalSystem
+
+            iisManager.CommitChanges()
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+    Private Sub installWebRouterService()
+
+        ' This keeps the drive letter, so "C:\Windows\system32" gives "C:". It is the script's
+        ' first line so the following cd commands resolve on that drive.
+        Dim batchfile As String = Mid(System.Environment.SystemDirectory, 1, 2)
+        Dim dir As String = "C:\Program Files (x86)\garvovo+ Console\garvovo-Console\strisserv.bat"
+        Dim sWriter As New StreamWriter(dir, False)
+        sWriter.WriteLine(batchfile)
+        sWriter.WriteLine("cd\windows\microsoft.net\framework")
+        ' The wildcard lets cd match the versioned folder, such as v4.0.30319.
+        sWriter.WriteLine("cd v4.0*")
+        sWriter.WriteLine("installutil " & Chr(34) & "C:\Program Files (x86)\garvovo+ Console\garvovo-Console\infrawebservices.exe" & Chr(34) & "")
+        sWriter.WriteLine("cd\")
+
+        'Opsætter failure mode på windows service til restart i 60 sek
+        sWriter.WriteLine("sc failure infrawebservices reset= 0 actions= restart/60000")
+
+
+        sWriter.Close()
+
+        Try
+            ' Shell waits at most 5000 ms, and the script is deleted afterwards whether or not it
+            ' has finished.
+            Shell(dir, AppWinStyle.Hide, True, 5000)
+        Catch ex As Exception
+
+        End Try
+
+
+        If System.IO.File.Exists(dir) Then
+            System.IO.File.Delete(dir)
+        End If
+
+    End Sub
+End Class
