@@ -19,6 +19,9 @@ Imports Microsoft.Web.Administration
     Public Sub New()
         MyBase.New()
 
+        'This call is required by the Component Designer.
+        InitializeComponent()
+
     End Sub
 
     'Installer overrides dispose to clean up the component list.
