@@ -63,11 +63,10 @@ Imports Microsoft.Web.Administration
             ' Adding an extension that is already mapped throws, for example on a re-run. The
             ' exception is caught, so the service install below still runs.
             collection.Add(mimeMap)
-
-            iisManager.CommitChanges()
         Catch ex As Exception
 
         End Try
+        iisManager.CommitChanges()
 
         installWebRouterService()
 
@@ -123,13 +122,15 @@ Imports Microsoft.Web.Administration
         ' This keeps the drive letter, so "C:\Windows\system32" gives "C:". It is the script's
         ' first line so the following cd commands resolve on that drive.
         Dim batchfile As String = Mid(System.Environment.SystemDirectory, 1, 2)
-        Dim dir As String = "C:\Program Files (x86)\garvovo+ Console\garvovo-Console\strisserv.bat"
+        ' The script and the service lie in the folder that this installer was installed to.
+        Dim folder As String = Path.GetDirectoryName(Me.GetType().Assembly.Location)
+        Dim dir As String = Path.Combine(folder, "strisserv.bat")
         Dim sWriter As New StreamWriter(dir, False)
         sWriter.WriteLine(batchfile)
         sWriter.WriteLine("cd\windows\microsoft.net\framework")
         ' The wildcard lets cd match the versioned folder, such as v4.0.30319.
         sWriter.WriteLine("cd v4.0*")
-        sWriter.WriteLine("installutil " & Chr(34) & "C:\Program Files (x86)\garvovo+ Console\garvovo-Console\infrawebservices.exe" & Chr(34) & "")
+        sWriter.WriteLine("installutil " & Chr(34) & Path.Combine(folder, "infrawebservices.exe") & Chr(34) & "")
         sWriter.WriteLine("cd\")
 
         'Opsætter failure mode på windows service til restart i 60 sek
@@ -139,9 +140,8 @@ Imports Microsoft.Web.Administration
         sWriter.Close()
 
         Try
-            ' Shell waits at most 5000 ms, and the script is deleted afterwards whether or not it
-            ' has finished.
-            Shell(dir, AppWinStyle.Hide, True, 5000)
+            ' Shell waits until the script has finished, and the script is deleted afterwards.
+            Shell(dir, AppWinStyle.Hide, True)
         Catch ex As Exception
 
         End Try
