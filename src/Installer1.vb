@@ -81,15 +81,15 @@ Imports Microsoft.Web.Administration
         Try
             'Opretter Pool ISWebRouter
             Dim iisManager As New ServerManager
-            Dim appPoolSTGWCF As ApplicationPool
+            Dim appPool As ApplicationPool
 
             ' Adding an existing pool name throws. Each pool has its own Try, so one failure does
             ' not stop the other.
-            appPoolSTGWCF = iisManager.ApplicationPools.Add("ISWebRouter")
+            appPool = iisManager.ApplicationPools.Add("ISWebRouter")
 
-            appPoolSTGWCF.Enable32BitAppOnWin64 = False
-            appPoolSTGWCF.Failure.RapidFailProtection = False
-            appPoolSTGWCF.ProcessModel.IdentityType = ProcessModelIdentityType.LocalSystem
+            appPool.Enable32BitAppOnWin64 = False
+            appPool.Failure.RapidFailProtection = False
+            appPool.ProcessModel.IdentityType = ProcessModelIdentityType.LocalSystem
 
             iisManager.CommitChanges()
 
@@ -101,14 +101,14 @@ Imports Microsoft.Web.Administration
         Try
             'Opretter Pool garvoVo
             Dim iisManager As New ServerManager
-            Dim appPoolSTGWCF As ApplicationPool
+            Dim appPool As ApplicationPool
 
-            appPoolSTGWCF = iisManager.ApplicationPools.Add("garvoVo")
+            appPool = iisManager.ApplicationPools.Add("garvoVo")
 
             ' This pool runs 32-bit worker processes, while ISWebRouter runs 64-bit.
-            appPoolSTGWCF.Enable32BitAppOnWin64 = True
-            appPoolSTGWCF.Failure.RapidFailProtection = False
-            appPoolSTGWCF.ProcessModel.IdentityType = ProcessModelIdentityType.LocalSystem
+            appPool.Enable32BitAppOnWin64 = True
+            appPool.Failure.RapidFailProtection = False
+            appPool.ProcessModel.IdentityType = ProcessModelIdentityType.LocalSystem
 
             iisManager.CommitChanges()
         Catch ex As Exception
