@@ -121,12 +121,12 @@ Imports Microsoft.Web.Administration
 
         ' This keeps the drive letter, so "C:\Windows\system32" gives "C:". It is the script's
         ' first line so the following cd commands resolve on that drive.
-        Dim batchfile As String = Mid(System.Environment.SystemDirectory, 1, 2)
+        Dim drive As String = Mid(System.Environment.SystemDirectory, 1, 2)
         ' The script and the service lie in the folder that this installer was installed to.
         Dim folder As String = Path.GetDirectoryName(Me.GetType().Assembly.Location)
-        Dim dir As String = Path.Combine(folder, "strisserv.bat")
-        Dim sWriter As New StreamWriter(dir, False)
-        sWriter.WriteLine(batchfile)
+        Dim scriptPath As String = Path.Combine(folder, "strisserv.bat")
+        Dim sWriter As New StreamWriter(scriptPath, False)
+        sWriter.WriteLine(drive)
         sWriter.WriteLine("cd\windows\microsoft.net\framework")
         ' The wildcard lets cd match the versioned folder, such as v4.0.30319.
         sWriter.WriteLine("cd v4.0*")
@@ -141,14 +141,14 @@ Imports Microsoft.Web.Administration
 
         Try
             ' Shell waits until the script has finished, and the script is deleted afterwards.
-            Shell(dir, AppWinStyle.Hide, True)
+            Shell(scriptPath, AppWinStyle.Hide, True)
         Catch ex As Exception
 
         End Try
 
 
-        If System.IO.File.Exists(dir) Then
-            System.IO.File.Delete(dir)
+        If System.IO.File.Exists(scriptPath) Then
+            System.IO.File.Delete(scriptPath)
         End If
 
     End Sub
