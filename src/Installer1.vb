@@ -130,7 +130,7 @@ Imports Microsoft.Web.Administration
         sWriter.WriteLine("cd\windows\microsoft.net\framework")
         ' The wildcard lets cd match the versioned folder, such as v4.0.30319.
         sWriter.WriteLine("cd v4.0*")
-        sWriter.WriteLine("installutil " & Chr(34) & Path.Combine(folder, "infrawebservices.exe") & Chr(34) & "")
+        sWriter.WriteLine("installutil " & ControlChars.Quote & Path.Combine(folder, "infrawebservices.exe") & ControlChars.Quote)
         sWriter.WriteLine("cd\")
 
         'Opsætter failure mode på windows service til restart i 60 sek
