@@ -1,8 +1,6 @@
-Imports Microsoft.Web
 Imports System.ComponentModel
 Imports System.Configuration.Install
 Imports System.IO
-Imports System.Runtime.InteropServices
 Imports Microsoft.Web.Administration
 
 ''' <summary>
